@@ -4,3 +4,9 @@
 INSERT INTO ValidationScripts (ScriptID, ScriptName, Script) VALUES (1, 'Validate Password File',
 '$File = Join-Path ''[PasswordstateBinFolderPath]'' (''[HostName]'' + ''-'' + ''[UserName]'' + ''.txt'')
 if ((Test-Path $File) -and (Get-Content -Raw $File).Trim() -ceq ''[CurrentPassword]'') { ''Success'' } else { ''The username or password is incorrect for '' + $File }');
+INSERT INTO Scripts (ScriptID, ScriptName, Script) VALUES (2, 'Reset Password File',
+'Set-Content -Path (Join-Path ''[PasswordstateBinFolderPath]'' (''[HostName]'' + ''-'' + ''[UserName]'' + ''.txt'')) -Value ''[NewPassword]''
+''Success''');
+INSERT INTO Scripts (ScriptID, ScriptName, Script) VALUES (3, 'Record Dependency Update',
+'Add-Content -Path (Join-Path ''[PasswordstateBinFolderPath]'' ''dependencies.log'') -Value (''[DependencyName] on [HostName] now runs as [UserName]'')
+''Success''');

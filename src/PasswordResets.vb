@@ -470,7 +470,9 @@ Public Class PasswordResets
                             sResults = "It appears the Privileged Account Credential being used for this reset does not have sufficient privileges to change the password. Please refer to the KB Article section Password Resets -> Known Errors in the Help Menu -> User Manual for more information."
                             ResetResultsDataTable.Rows.Add(ResetRow("ResetTaskQueueID").ToString(), ElapsedTime.ToString() + " seconds", "Failure", ResetRow("ScriptName").ToString(), sResults, "0", "", "0", False, "", "", ResetRow("Dependencies").ToString())
                         
-                        ElseIf sResults.Contains("target of an invocation") Then
+                        ' A search that found no account leaves FindOne's Nothing, and calling
+                        ' GetDirectoryEntry on it throws a NullReferenceException.
+                        ElseIf sResults.Contains("Object reference not set to an instance of an object") Then
                             sResults = "It appears the Active Directory account called " + ResetRow("UserName").ToString() + " for domain " + ResetRow("FQDN").ToString() + "  may not exist in Active Directory anymore."
                             ResetResultsDataTable.Rows.Add(ResetRow("ResetTaskQueueID").ToString(), ElapsedTime.ToString() + " seconds", "Failure", ResetRow("ScriptName").ToString(), sResults, "0", "", "0", False, "", "", ResetRow("Dependencies").ToString())
                         Else

@@ -33,6 +33,29 @@ Public Class PasswordResetTests
     End Sub
 
     <Fact>
+    Public Sub ActiveDirectoryResetsSetThePasswordInTheDirectoryThenRunTheDependencies()
+        Dim Directory = Path.Combine(DataFolder, "accounts.tsv")
+        File.WriteAllLines(Directory, {"admin" & vbTab & "admin@corp.local" & vbTab & "Admin1", "jsmith" & vbTab & "john.smith@corp.local" & vbTab & "Old1", "mary" & vbTab & "mary@corp.local" & vbTab & "Old2"})
+        Environment.SetEnvironmentVariable("DIRECTORY_ACCOUNTS_FILE", Directory)
+        LoadResetScripts()
+        Dim AD = "{'ADAccount':true,'ADDomainNetBIOS':'CORP','FQDN':'dc.corp.local','LDAP':false,'PrivilegedAccountUserName':'CORP\\admin','PrivilegedAccountPassword':'Admin1','ScriptID':'0',"
+        WriteList("passwordresets", TaskColumns,
+                  AD & "'ResetTaskQueueID':1,'PasswordID':100,'UserName':'jsmith','Password':'New(1)*','Dependencies':'1'}",
+                  AD & "'ResetTaskQueueID':2,'PasswordID':200,'UserName':'mary@corp.local','Password':'New2'}",
+                  AD & "'ResetTaskQueueID':3,'PasswordID':300,'UserName':'ghost','Password':'New3'}",
+                  AD & "'ResetTaskQueueID':4,'PasswordID':400,'UserName':'mary','Password':'New4','PrivilegedAccountPassword':'Wrong'}")
+        WriteList("dependencies", DependencyColumns, "{'TaskID':51,'PasswordID':100,'DependencyType':'Scheduled Task','DependencyName':'Nightly Backup','HostName':'app1.corp.local'}")
+
+        PasswordResets.QueryPasswordResets()
+
+        Dim Rows = Posted("passwordresets")
+        Assert.Equal({"1|Success|", "1|Success|", "2|Success|", "3|Failure|It appears the Active Directory account called ghost for domain dc.corp.local  may not exist in Active Directory anymore.", "4|Failure|The user name or password is incorrect."},
+                     Rows.Select(Function(r) r("ResetTaskQueueID").ToString() & "|" & r("Outcome").ToString() & "|" & r("ScriptResults").ToString()))
+        Assert.Equal({"admin" & vbTab & "admin@corp.local" & vbTab & "Admin1", "jsmith" & vbTab & "john.smith@corp.local" & vbTab & "New(1)*", "mary" & vbTab & "mary@corp.local" & vbTab & "New2"}, File.ReadAllLines(Directory))
+        Assert.Equal({"Nightly Backup|app1.corp.local|CORP\jsmith|New(1)*"}, File.ReadAllLines(Path.Combine(DataFolder, "dependencies.txt")))
+    End Sub
+
+    <Fact>
     Public Sub ResultsAreKeptInTheLocalDatabaseWhenTheAPIIsDownAfterTheRun()
         Dim Started = Path.Combine(DataFolder, "started")
         Dim GoOn = Path.Combine(DataFolder, "go-on")
