@@ -28,7 +28,7 @@ Public MustInherit Class AgentTest
         CreateTables()
     End Sub
 
-    Protected Function FreePort() As Integer
+    Private Function FreePort() As Integer
         Dim Listener As New TcpListener(IPAddress.Loopback, 0)
         Listener.Start()
         FreePort = CType(Listener.LocalEndpoint, IPEndPoint).Port

@@ -17,11 +17,9 @@ Public Class HeartbeatTests
         Heartbeats.QueryAccountHeartbeats()
 
         Dim Rows = Posted("accounts")
-        Assert.Equal({"10", "11", "12"}, Rows.Select(Function(r) r("PasswordID").ToString()))
-        Assert.Equal({"True", "", "", "", "False"}, {Rows(0)("HeartbeatStatus"), Rows(0)("ScriptResults"), Rows(0)("HostID"), Rows(0)("HostName"), Rows(0)("UnknownError")}.Select(Function(v) v.ToString()))
+        Assert.Equal({"10|True||||False", "11|False|The username or password is incorrect|4|db1|False", "12|False|Cannot reach db2|4|db2|True"},
+                     Rows.Select(Function(r) String.Join("|", {"PasswordID", "HeartbeatStatus", "ScriptResults", "HostID", "HostName", "UnknownError"}.Select(Function(c) r(c).ToString()))))
         Assert.Equal("CORP\svc dc.corp.local:636", File.ReadAllText(Seen).Trim())
-        Assert.Equal({"False", "The username or password is incorrect", "4", "db1", "False"}, {Rows(1)("HeartbeatStatus"), Rows(1)("ScriptResults"), Rows(1)("HostID"), Rows(1)("HostName"), Rows(1)("UnknownError")}.Select(Function(v) v.ToString()))
-        Assert.Equal({"False", "Cannot reach db2", "True"}, {Rows(2)("HeartbeatStatus"), Rows(2)("ScriptResults"), Rows(2)("UnknownError")}.Select(Function(v) v.ToString()))
         Assert.Contains("Validation Script not found", ReportedErrors())
     End Sub
 
