@@ -6,7 +6,7 @@
 Public Module Crypto
 
     Public Function ToHexBytes(HexText As String) As Byte()
-        Return Convert.FromHexString(HexText.Trim())
+        Return Convert.FromHexString(HexText)
     End Function
 
     Public Function ToHexString(Data As Byte()) As String
