@@ -6,7 +6,6 @@
 ' userPrincipalName and password, separated by tabs.
 
 Public Enum AuthenticationTypes
-    None = 0
     Secure = 1
     Encryption = 2
 End Enum
@@ -14,7 +13,6 @@ End Enum
 Public Class DirectoryEntry
     Implements IDisposable
 
-    Friend ReadOnly Path As String
     Friend ReadOnly UserName As String
     Friend ReadOnly Password As String
     ' The sAMAccountName of an entry that a search found
@@ -23,7 +21,6 @@ Public Class DirectoryEntry
     Public Property AuthenticationType As AuthenticationTypes
 
     Public Sub New(Path As String, UserName As String, Password As String, AuthenticationType As AuthenticationTypes)
-        Me.Path = Path
         Me.UserName = UserName
         Me.Password = Password
         Me.AuthenticationType = AuthenticationType
@@ -80,7 +77,7 @@ Public Class DirectorySearcher
         Dim Found = Accounts.FirstOrDefault(Function(A) A(Column).Equals(Value, StringComparison.OrdinalIgnoreCase))
         If Found Is Nothing Then Return Nothing
 
-        Return New SearchResult(New DirectoryEntry(SearchRoot.Path, SearchRoot.UserName, SearchRoot.Password, SearchRoot.AuthenticationType) With {.Account = Found(0)})
+        Return New SearchResult(New DirectoryEntry("", SearchRoot.UserName, SearchRoot.Password, SearchRoot.AuthenticationType) With {.Account = Found(0)})
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
