@@ -59,6 +59,9 @@ Public Class Heartbeats
         Dim ElapsedTicks As Integer = 0
         ElapsedTicks = Environment.TickCount
 
+        Dim client As HttpClient = Nothing
+        Dim response As HttpResponseMessage = Nothing
+
         Try
             ' Mark the flag so we don't start another Scheduled Heartbeat
             AccountHeartbeatInProgress = True
@@ -68,10 +71,10 @@ Public Class Heartbeats
             AddLogging("Heartbeat", "Starting querying for scheduled Account Heartbeats.")
 
             Dim Url = PasswordstateURL & "/remoteagentheartbeat/accounts/" & SiteID
-            Dim client = New HttpClient()
+            client = New HttpClient()
             client.DefaultRequestHeaders.Add("APIChecksum", APIChecksum)
 
-            Dim response = client.GetAsync(Url).Result
+            response = client.GetAsync(Url).Result
 
             If response.StatusCode = HttpStatusCode.OK Then
                 Dim responseBody = response.Content.ReadAsStringAsync().Result
@@ -91,7 +94,6 @@ Public Class Heartbeats
                         ' reported but gets no result row, and the loop moves on to the next
                         ' account.
                         If ValidationScript = "" Then
-                            AccountHeartbeatInProgress = False
                             AddLogging("Heartbeat", "API Call error for QueryAccountHeartbeats - Validation Script not found. Please Refresh all Remote Tables for the Site Location with SiteID = '" & SiteID & "'.")
                             ReportErrorBackToAPI("API Call error for QueryAccountHeartbeats - Validation Script not found. Please Refresh all Remote Tables for the Site Location with SiteID = '" & SiteID & "'.")
                         ElseIf row.Item("AccountType").ToString = "Active Directory" Then
@@ -228,6 +230,9 @@ Public Class Heartbeats
             ' Any exception, such as a network, decryption, JSON or missing-column error, ends
             ' the run here, and results gathered so far are not posted.
             LogHTTPException("QueryAccountHeartbeats", ex, False)
+        Finally
+            response?.Dispose()
+            client?.Dispose()
         End Try
     End Sub
 
@@ -261,6 +266,9 @@ Public Class Heartbeats
         Dim ElapsedTicks As Integer = 0
         ElapsedTicks = Environment.TickCount
 
+        Dim client As HttpClient = Nothing
+        Dim response As HttpResponseMessage = Nothing
+
         Try
             ' Mark the flag so we don't start another Scheduled Heartbeat
             HostHeartbeatInProgress = True
@@ -270,10 +278,10 @@ Public Class Heartbeats
             AddLogging("Heartbeat", "Starting querying for scheduled Host Heartbeats.")
 
             Dim Url = PasswordstateURL & "/remoteagentheartbeat/hosts/" & SiteID
-            Dim client = New HttpClient()
+            client = New HttpClient()
             client.DefaultRequestHeaders.Add("APIChecksum", APIChecksum)
 
-            Dim response = client.GetAsync(Url).Result
+            response = client.GetAsync(Url).Result
 
             If response.StatusCode = HttpStatusCode.OK Then
                 Dim responseBody = response.Content.ReadAsStringAsync().Result
@@ -353,6 +361,9 @@ Public Class Heartbeats
             HostHeartbeatInProgress = False
 
             LogHTTPException("QueryHostHeartbeats", ex, False)
+        Finally
+            response?.Dispose()
+            client?.Dispose()
         End Try
     End Sub
 
@@ -384,26 +395,27 @@ Public Class Heartbeats
         While i < HBPingRequests
             Try
                 If Not Online Then
-                    Dim myPing As New NetworkInformation.Ping
-                    ' A VB array bound is the upper index, so the buffer holds PingPacketSize
-                    ' + 1 bytes, for example 33 bytes for 32.
-                    Dim myPingBuffer(PingPacketSize) As Byte
+                    Using myPing As New NetworkInformation.Ping
+                        ' A VB array bound is the upper index, so the buffer holds PingPacketSize
+                        ' + 1 bytes, for example 33 bytes for 32.
+                        Dim myPingBuffer(PingPacketSize) As Byte
 
-                    ' The False argument leaves fragmentation allowed.
-                    Dim myPingReply = myPing.Send(ip, HBPingTimeout, myPingBuffer, New PingOptions(600, False))
+                        ' The False argument leaves fragmentation allowed.
+                        Dim myPingReply = myPing.Send(ip, HBPingTimeout, myPingBuffer, New PingOptions(600, False))
 
-                    If Not IsNothing(myPingReply) Then
-                        Select Case myPingReply.Status
-                            Case IPStatus.Success
-                                Online = True
-                            Case IPStatus.TimedOut
-                                Online = False
-                            Case Else
-                                Online = False
-                        End Select
-                    Else
-                        Online = False
-                    End If
+                        If Not IsNothing(myPingReply) Then
+                            Select Case myPingReply.Status
+                                Case IPStatus.Success
+                                    Online = True
+                                Case IPStatus.TimedOut
+                                    Online = False
+                                Case Else
+                                    Online = False
+                            End Select
+                        Else
+                            Online = False
+                        End If
+                    End Using
                 End If
 
             Catch ex As Exception
@@ -427,16 +439,17 @@ Public Class Heartbeats
         Dim PortIsOpen As Boolean = False
 
         Try
-            Dim tcp As New TcpClient()
-            ' The port string is converted to Integer here. An empty or non-numeric value
-            ' throws, and the Catch returns False.
-            Dim ar = tcp.BeginConnect(HostName, RemoteConnectionPort, Nothing, Nothing)
-            If Not ar.AsyncWaitHandle.WaitOne(TimeSpan.FromMilliseconds(HBOpenPortTimeout)) Then
-                PortIsOpen = False
-            Else
-                tcp.EndConnect(ar)
-                PortIsOpen = True
-            End If
+            Using tcp As New TcpClient()
+                ' The port string is converted to Integer here. An empty or non-numeric value
+                ' throws, and the Catch returns False.
+                Dim ar = tcp.BeginConnect(HostName, RemoteConnectionPort, Nothing, Nothing)
+                If Not ar.AsyncWaitHandle.WaitOne(TimeSpan.FromMilliseconds(HBOpenPortTimeout)) Then
+                    PortIsOpen = False
+                Else
+                    tcp.EndConnect(ar)
+                    PortIsOpen = True
+                End If
+            End Using
         Catch ex As Exception
             PortIsOpen = False
         End Try

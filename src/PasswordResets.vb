@@ -97,6 +97,8 @@ Public Class PasswordResets
         ' tasks and dependencies finish.
         Timer = System.Environment.TickCount
 
+        Dim HttpClient As HttpClient = Nothing
+        Dim DownloadTask As HttpResponseMessage = Nothing
 
         Try
             GlobalSettings.PasswordResetInProgress = True
@@ -106,11 +108,11 @@ Public Class PasswordResets
 
             Dim APIMethodCall As String = GlobalSettings.PasswordstateURL + "/remoteagentresets/passwordresets/" + GlobalSettings.SiteID
 
-            Dim HttpClient As New HttpClient
+            HttpClient = New HttpClient
             HttpClient.DefaultRequestHeaders.Add("APIChecksum", GlobalSettings.APIChecksum)
             ' The request blocks on .Result, so the whole cycle runs synchronously on the calling
             ' thread.
-            Dim DownloadTask As HttpResponseMessage = HttpClient.GetAsync(APIMethodCall).Result
+            DownloadTask = HttpClient.GetAsync(APIMethodCall).Result
 
             If DownloadTask.StatusCode = 200 Then
 
@@ -144,9 +146,9 @@ Public Class PasswordResets
                             While Reader.Read()
                                 ScriptsDataTable.Rows.Add(Reader("ScriptID").ToString(), Reader("ScriptName").ToString(), Reader("Script"))
                             End While
-                            Reader.Dispose()
-                            Cmd.Dispose()
                         End If
+                        Reader.Dispose()
+                        Cmd.Dispose()
                     End Using
 
                     ' With no cached scripts, the whole batch is dropped. Nothing is run, posted
@@ -363,6 +365,9 @@ Public Class PasswordResets
             ' are neither posted nor stored.
             LogHTTPException("QueryPasswordResets", ex, False)
 
+        Finally
+            DownloadTask?.Dispose()
+            HttpClient?.Dispose()
         End Try
 
     End Sub
@@ -397,18 +402,18 @@ Public Class PasswordResets
 
         Dim APIMethodCall As String = GlobalSettings.PasswordstateURL + "/remoteagentresets/dependencies/" + GlobalSettings.SiteID
 
-        Dim HttpClient As New HttpClient()
-        HttpClient.DefaultRequestHeaders.Add("APIChecksum", GlobalSettings.APIChecksum)
-        Dim DownloadTask As HttpResponseMessage = HttpClient.GetAsync(APIMethodCall).Result
-        
-        If DownloadTask.StatusCode = 200 Then
-            ' Uses the same hex and AES envelope as the task download. The server JSON then
-            ' decides the real columns.
-            DependenciesDataTable = JsonConvert.DeserializeObject(Of DataTable)(Crypto.AES_Decrypt(Crypto.ToHexBytes(DownloadTask.Content.ReadAsStringAsync().Result)))
-        End If
+        Using HttpClient As New HttpClient()
+            HttpClient.DefaultRequestHeaders.Add("APIChecksum", GlobalSettings.APIChecksum)
+            Using DownloadTask As HttpResponseMessage = HttpClient.GetAsync(APIMethodCall).Result
 
-        DownloadTask.Dispose()
-        HttpClient.Dispose()
+                If DownloadTask.StatusCode = 200 Then
+                    ' Uses the same hex and AES envelope as the task download. The server JSON then
+                    ' decides the real columns.
+                    DependenciesDataTable = JsonConvert.DeserializeObject(Of DataTable)(Crypto.AES_Decrypt(Crypto.ToHexBytes(DownloadTask.Content.ReadAsStringAsync().Result)))
+                End If
+
+            End Using
+        End Using
 
         Return DependenciesDataTable
 
