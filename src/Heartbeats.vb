@@ -26,13 +26,11 @@ Public Class Heartbeats
     Public Shared Sub QueryAccountHeartbeats()
         Dim ValidationResult As String = ""
         Dim UserName As String = ""
-        Dim StartTime As Date = Now()
 
         Dim TotalAccountsToProcess As Integer = 0
 
         ' Create DataTable to return to API - unfortunately this cannot be type specific, otherwise the JSON Deserialization on the other side fails, hence all string values
         Dim ResultsDataTable As New DataTable
-        ResultsDataTable = New DataTable
         ' PasswordID and PasswordListID are typed Int32, but rows are added with string values
         ' that the DataTable converts. A non-numeric ID throws, and the Catch below then ends
         ' the whole run with nothing posted.
@@ -51,10 +49,9 @@ Public Class Heartbeats
         ResultsDataTable.Columns.Add("UnknownError")
 
         ' Query all Validation Scripts
-        Dim AllValidationScripts As DataTable = New DataTable
         ' Scripts are loaded once before the loop, and each account row looks its script up in
         ' this table.
-        AllValidationScripts = QueryValidationScripts()
+        Dim AllValidationScripts As DataTable = QueryValidationScripts()
 
         Dim ElapsedTicks As Integer = 0
         ElapsedTicks = Environment.TickCount
@@ -182,10 +179,6 @@ Public Class Heartbeats
                     ' elapsed time as plain text.
                     Dim content = New StringContent(JsonConvert.SerializeObject(myAgentPostResults), Encoding.UTF8, "application/json")
 
-                    Dim client1 = New HttpClient()
-                    client1.BaseAddress = New Uri(PasswordstateURL)
-                    client1.DefaultRequestHeaders.Add("APIChecksum", APIChecksum)
-
                     ' Results go back to the same URL the list was fetched from.
                     Dim result = client.PostAsync(Url, content).Result()
                     ' A non-OK postback is logged and reported once. The results of this run
@@ -199,7 +192,6 @@ Public Class Heartbeats
                     AccountHeartbeatInProgress = False
 
                     result.Dispose()
-                    client1.Dispose()
                 End If
 
                 ' Reached whether or not results were posted. If APIAlive returned False, this
@@ -255,11 +247,9 @@ Public Class Heartbeats
         ' Same flow as the account heartbeat. Each result row is a HostID with "Success" or
         ' "Failure".
         Dim TotalHostsToProcess As Integer = 0
-        Dim StartTime As Date = Now()
 
         ' Create DataTable to post back to API - unfortunately this cannot be type specific, otherwise the JSON Deserialization on the other side fails, hence all string values
         Dim HostsDataTable As New DataTable
-        HostsDataTable = New DataTable
         HostsDataTable.Columns.Add("HostID").DataType = GetType(System.Int32)
         HostsDataTable.Columns.Add("Results")
 
@@ -272,8 +262,6 @@ Public Class Heartbeats
         Try
             ' Mark the flag so we don't start another Scheduled Heartbeat
             HostHeartbeatInProgress = True
-
-            Dim PasswordstateBinFolderPath As String = AgentFolder
 
             AddLogging("Heartbeat", "Starting querying for scheduled Host Heartbeats.")
 
@@ -323,10 +311,6 @@ Public Class Heartbeats
 
                     Dim content = New StringContent(JsonConvert.SerializeObject(myAgentPostResults), Encoding.UTF8, "application/json")
 
-                    Dim client1 = New HttpClient()
-                    client1.BaseAddress = New Uri(PasswordstateURL)
-                    client1.DefaultRequestHeaders.Add("APIChecksum", APIChecksum)
-
                     Dim result = client.PostAsync(Url, content).Result()
                     If result.StatusCode <> HttpStatusCode.OK Then
                         AddLogging("Heartbeat", "QueryHostHeartbeats - Failed Postback = " & result.ReasonPhrase.ToString)
@@ -337,7 +321,6 @@ Public Class Heartbeats
                     HostHeartbeatInProgress = False
 
                     result.Dispose()
-                    client1.Dispose()
                 End If
 
                 response.Dispose()

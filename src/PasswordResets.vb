@@ -19,7 +19,6 @@ Public Class PasswordResets
         Dim iNumOfRecordsIncludingDeps As Integer = 0
         Dim PasswordResetTasksTable As New DataTable
     
-        PasswordResetTasksTable = New DataTable
         PasswordResetTasksTable.Columns.Add("ResetTaskQueueID").DataType = GetType(Integer)
         PasswordResetTasksTable.Columns.Add("QueuedAt").DataType = GetType(DateTime)
         PasswordResetTasksTable.Columns.Add("PasswordID").DataType = GetType(Integer)
@@ -71,13 +70,11 @@ Public Class PasswordResets
         PasswordResetTasksTable.Columns.Add("LDAP").DataType = GetType(Boolean)
 
         Dim ScriptsDataTable As New DataTable
-        ScriptsDataTable = New DataTable
         ScriptsDataTable.Columns.Add("ScriptID").DataType = GetType(Integer)
         ScriptsDataTable.Columns.Add("ScriptName")
         ScriptsDataTable.Columns.Add("Script")
 
         Dim DependenciesDataTable As New DataTable
-        DependenciesDataTable = New DataTable
         DependenciesDataTable.Columns.Add("TaskID").DataType = GetType(Integer)
         DependenciesDataTable.Columns.Add("DependencyType")
         DependenciesDataTable.Columns.Add("DependencyName")
@@ -102,7 +99,6 @@ Public Class PasswordResets
 
         Try
             GlobalSettings.PasswordResetInProgress = True
-            Dim AgentFolder = GlobalSettings.AgentFolder
 
             AddLogging("PasswordResets", "Starting querying for scheduled Password Resets.")
 
@@ -259,9 +255,6 @@ Public Class PasswordResets
                             clsPostResults.ElapsedTime = ElapsedTime
         
                             Dim stringContent As New StringContent(JsonConvert.SerializeObject(clsPostResults), Encoding.UTF8, "application/json")
-                            Dim NewHttpClient As New HttpClient
-                            NewHttpClient.BaseAddress = New Uri(GlobalSettings.PasswordstateURL)
-                            NewHttpClient.DefaultRequestHeaders.Add("APIChecksum", GlobalSettings.APIChecksum)
 
                             ' Results are POSTed to the same endpoint the tasks were fetched from
                             ' with GET.
@@ -277,7 +270,6 @@ Public Class PasswordResets
 
                             GlobalSettings.PasswordResetInProgress = False
                             PostBackTask.Dispose()
-                            NewHttpClient.Dispose()
                             
                         Else
                             ' Can't talk to the API server, if we are due to push password resets manually, they need to be stored somewhere locally
@@ -381,7 +373,6 @@ Public Class PasswordResets
     Public Shared Function QueryDependencies() As DataTable
 
         Dim DependenciesDataTable As New DataTable
-        DependenciesDataTable = New DataTable
         DependenciesDataTable.Columns.Add("TaskID").DataType = GetType(Integer)
         DependenciesDataTable.Columns.Add("DependencyType")
         DependenciesDataTable.Columns.Add("DependencyName")
@@ -395,10 +386,6 @@ Public Class PasswordResets
         DependenciesDataTable.Columns.Add("DatabasePortNumber")
         DependenciesDataTable.Columns.Add("RemoteConnectionPortNumber")
         DependenciesDataTable.Columns.Add("OperatingSystem")
-
-        Dim Timer As Integer = 0
-        Timer = System.Environment.TickCount
-        Dim AgentFolder = GlobalSettings.AgentFolder
 
         Dim APIMethodCall As String = GlobalSettings.PasswordstateURL + "/remoteagentresets/dependencies/" + GlobalSettings.SiteID
 
