@@ -337,7 +337,7 @@ Public Class PasswordResets
             Else
 
                 'v6304
-                ResetsTracking.ResetsInProgress = "False"
+                ResetsTracking.ResetsInProgress = False
 
                 GlobalSettings.PasswordResetInProgress = False
 
@@ -349,7 +349,7 @@ Public Class PasswordResets
         Catch ex As Exception
 
             'v6304
-            ResetsTracking.ResetsInProgress = "False"
+            ResetsTracking.ResetsInProgress = False
 
             GlobalSettings.PasswordResetInProgress = False
 
@@ -448,7 +448,7 @@ Public Class PasswordResets
                 If bLoopDependencies = True Then
                     sResults = SynchronizeAccount(ResetRow("UserName").ToString(), ResetRow("Password").ToString(), ResetRow("FQDN").ToString(), ResetRow("ADDomainLDAP").ToString(), ResetRow("PrivilegedAccountUserName").ToString(), ResetRow("PrivilegedAccountPassword").ToString(), ResetRow("LDAP"))
                     ' Example: 1500 ms between ticks is reported as "1.5 seconds".
-                    Dim ElapsedTime As Double = CDbl((System.Environment.TickCount - ADResetTimer) / 1000.0)
+                    Dim ElapsedTime As Double = (System.Environment.TickCount - ADResetTimer) / 1000.0
 
                     If sResults = "Success" Then
                         bLoopDependencies = True
@@ -606,7 +606,7 @@ Public Class PasswordResets
                 Dim ADEntry As DirectoryServices.DirectoryEntry = ADSearcher.FindOne().GetDirectoryEntry()
                 ' The found entry uses the same authentication type as the bind made above.
                 ADEntry.AuthenticationType = EncryptionType
-                Dim ADParameters = New [Object]() {NewPassword}
+                Dim ADParameters = New Object() {NewPassword}
                 ' The new password is passed as-is. Errors from SetPassword surface as the
                 ' invocation exception checked by the caller.
                 ADEntry.Invoke("SetPassword", ADParameters)
@@ -619,7 +619,7 @@ Public Class PasswordResets
             End Using
 
         Catch ex As Exception
-            ADResults = ex.Message.ToString()
+            ADResults = ex.Message
         End Try
 
         Return ADResults
