@@ -24,7 +24,7 @@ Public Module Crypto
     Public Function AES_Decrypt(Data As Byte()) As String
         Using AESAlgorithm As Aes = Aes.Create()
             AESAlgorithm.Key = SHA256.HashData(Encoding.UTF8.GetBytes(APIChecksum))
-            Return Encoding.UTF8.GetString(AESAlgorithm.DecryptCbc(Data.Skip(16).ToArray(), Data.Take(16).ToArray()))
+            Return Encoding.UTF8.GetString(AESAlgorithm.DecryptCbc(Data.Skip(AESAlgorithm.IV.Length).ToArray(), Data.Take(AESAlgorithm.IV.Length).ToArray()))
         End Using
     End Function
 

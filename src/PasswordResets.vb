@@ -110,7 +110,7 @@ Public Class PasswordResets
             ' thread.
             DownloadTask = HttpClient.GetAsync(APIMethodCall).Result
 
-            If DownloadTask.StatusCode = 200 Then
+            If DownloadTask.StatusCode = Net.HttpStatusCode.OK Then
 
                 ' The body is hex text of AES-encrypted JSON. It is hex-decoded, then decrypted,
                 ' then deserialized, and this replaces the table built above. The server payload
@@ -262,7 +262,7 @@ Public Class PasswordResets
 
                             ' A failed postback is logged and reported, but the results are not
                             ' stored locally in that case.
-                            If PostBackTask.StatusCode <> 200 Then
+                            If PostBackTask.StatusCode <> Net.HttpStatusCode.OK Then
                                 AddLogging("PasswordResets", "QueryPasswordResets - Failed Postback = " + PostBackTask.ReasonPhrase.ToString())
                                 ReportErrorBackToAPI("QueryPasswordResets - Failed Postback = " + PostBackTask.ReasonPhrase.ToString())
                             End If
@@ -393,7 +393,7 @@ Public Class PasswordResets
             HttpClient.DefaultRequestHeaders.Add("APIChecksum", GlobalSettings.APIChecksum)
             Using DownloadTask As HttpResponseMessage = HttpClient.GetAsync(APIMethodCall).Result
 
-                If DownloadTask.StatusCode = 200 Then
+                If DownloadTask.StatusCode = Net.HttpStatusCode.OK Then
                     ' Uses the same hex and AES envelope as the task download. The server JSON then
                     ' decides the real columns.
                     DependenciesDataTable = JsonConvert.DeserializeObject(Of DataTable)(Crypto.AES_Decrypt(Crypto.ToHexBytes(DownloadTask.Content.ReadAsStringAsync().Result)))
@@ -575,13 +575,13 @@ Public Class PasswordResets
         ' Only an exception changes this value, so any path that completes without throwing
         ' reports "Success".
         Dim ADResults As String = "Success" ' Set this in case an AD Script is returned.....meaning they are not using the function below
-        Dim EncryptionType As Integer = 1
+        Dim EncryptionType As DirectoryServices.AuthenticationTypes = DirectoryServices.AuthenticationTypes.Secure
 
         Try
 
             'Setup up the connection
             If LDAP.ToString() = "False" Then
-                EncryptionType = 2
+                EncryptionType = DirectoryServices.AuthenticationTypes.Encryption
                 FQDN = FQDN + ":636"
             End If
 
