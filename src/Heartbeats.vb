@@ -407,8 +407,7 @@ Public Class Heartbeats
                 Online = False
             End Try
 
-            ' Advances i by one. The value returned by Math.Max is not used.
-            Math.Max(Threading.Interlocked.Increment(i), i - 1)
+            i += 1
         End While
 
         Return Online
