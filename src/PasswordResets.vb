@@ -16,7 +16,7 @@ Public Class PasswordResets
     Public Shared Sub QueryPasswordResets()
 
         Dim strSQL As String = ""
-        Dim iNumOfRecordsIncludingDeps As Integer = 0
+        Dim iNumOfResetTasks As Integer = 0
         Dim PasswordResetTasksTable As New DataTable
     
         PasswordResetTasksTable.Columns.Add("ResetTaskQueueID").DataType = GetType(Integer)
@@ -120,12 +120,12 @@ Public Class PasswordResets
                 PasswordResetTasksTable = JsonConvert.DeserializeObject(Of DataTable)(Crypto.AES_Decrypt(Crypto.ToHexBytes(DownloadTask.Content.ReadAsStringAsync().Result)))
 
                 ' This counts reset task rows only and is used just for the log messages.
-                iNumOfRecordsIncludingDeps = PasswordResetTasksTable.Rows.Count
+                iNumOfResetTasks = PasswordResetTasksTable.Rows.Count
                 
                 If PasswordResetTasksTable.Rows.Count > 0 Then
 
                     'Need to check if we have any Password reset Scripts at this point in time as well.  If not, we need to report back as an error
-                    AddLogging("PasswordResets", "Started processing Password Resets for " + iNumOfRecordsIncludingDeps.ToString() + " different accounts.")
+                    AddLogging("PasswordResets", "Started processing Password Resets for " + iNumOfResetTasks.ToString() + " different accounts.")
                     ' Script bodies come from the agent's local SQLite cache, not from the
                     ' download, so that cache must be populated before resets can run.
                     Using Con As New SQLiteConnection("data source=" + GlobalSettings.AgentFolder + "\App_Data\PasswordstateAgent.db")
@@ -227,7 +227,7 @@ Public Class PasswordResets
 
                         ResetResultsDataTable = ProcessPendingResetTasksStage2(PasswordResetTasksTable, DependenciesDataTable)
 
-                        AddLogging("PasswordResets", "Finished processing Password Resets for " + iNumOfRecordsIncludingDeps.ToString() + " different accounts. Results will now be sent back to the API.")
+                        AddLogging("PasswordResets", "Finished processing Password Resets for " + iNumOfResetTasks.ToString() + " different accounts. Results will now be sent back to the API.")
 
                         ' A short period of time to let the audit logging catch up - not 100% if this is required, however we'll give it a short sleep anyway
                         System.Threading.Thread.Sleep(1000)
