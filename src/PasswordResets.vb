@@ -95,7 +95,7 @@ Public Class PasswordResets
         Timer = System.Environment.TickCount
 
         Dim HttpClient As HttpClient = Nothing
-        Dim DownloadTask As HttpResponseMessage = Nothing
+        Dim DownloadResponse As HttpResponseMessage = Nothing
 
         Try
             GlobalSettings.PasswordResetInProgress = True
@@ -108,16 +108,16 @@ Public Class PasswordResets
             HttpClient.DefaultRequestHeaders.Add("APIChecksum", GlobalSettings.APIChecksum)
             ' The request blocks on .Result, so the whole cycle runs synchronously on the calling
             ' thread.
-            DownloadTask = HttpClient.GetAsync(APIMethodCall).Result
+            DownloadResponse = HttpClient.GetAsync(APIMethodCall).Result
 
-            If DownloadTask.StatusCode = Net.HttpStatusCode.OK Then
+            If DownloadResponse.StatusCode = Net.HttpStatusCode.OK Then
 
                 ' The body is hex text of AES-encrypted JSON. It is hex-decoded, then decrypted,
                 ' then deserialized, and this replaces the table built above. The server payload
                 ' therefore sets the schema: it must carry ScriptID, ScriptName, Script and
                 ' EnablePassword columns, or the lookups below throw and the cycle ends in the
                 ' Catch.
-                PasswordResetTasksTable = JsonConvert.DeserializeObject(Of DataTable)(Crypto.AES_Decrypt(Crypto.ToHexBytes(DownloadTask.Content.ReadAsStringAsync().Result)))
+                PasswordResetTasksTable = JsonConvert.DeserializeObject(Of DataTable)(Crypto.AES_Decrypt(Crypto.ToHexBytes(DownloadResponse.Content.ReadAsStringAsync().Result)))
 
                 ' This counts reset task rows only and is used just for the log messages.
                 iNumOfResetTasks = PasswordResetTasksTable.Rows.Count
@@ -258,18 +258,18 @@ Public Class PasswordResets
 
                             ' Results are POSTed to the same endpoint the tasks were fetched from
                             ' with GET.
-                            Dim PostBackTask As HttpResponseMessage = HttpClient.PostAsync(APIMethodCall, stringContent).Result
+                            Dim PostBackResponse As HttpResponseMessage = HttpClient.PostAsync(APIMethodCall, stringContent).Result
 
                             ' A failed postback is logged and reported, but the results are not
                             ' stored locally in that case.
-                            If PostBackTask.StatusCode <> Net.HttpStatusCode.OK Then
-                                AddLogging("PasswordResets", "QueryPasswordResets - Failed Postback = " + PostBackTask.ReasonPhrase.ToString())
-                                ReportErrorBackToAPI("QueryPasswordResets - Failed Postback = " + PostBackTask.ReasonPhrase.ToString())
+                            If PostBackResponse.StatusCode <> Net.HttpStatusCode.OK Then
+                                AddLogging("PasswordResets", "QueryPasswordResets - Failed Postback = " + PostBackResponse.ReasonPhrase.ToString())
+                                ReportErrorBackToAPI("QueryPasswordResets - Failed Postback = " + PostBackResponse.ReasonPhrase.ToString())
                             End If
 
 
                             GlobalSettings.PasswordResetInProgress = False
-                            PostBackTask.Dispose()
+                            PostBackResponse.Dispose()
                             
                         Else
                             ' Can't talk to the API server, if we are due to push password resets manually, they need to be stored somewhere locally
@@ -325,7 +325,7 @@ Public Class PasswordResets
 
                 End If
 
-                DownloadTask.Dispose()
+                DownloadResponse.Dispose()
                 HttpClient.Dispose()
                 PasswordResetTasksTable.Dispose()
                 ScriptsDataTable.Dispose()
@@ -341,8 +341,8 @@ Public Class PasswordResets
 
                 GlobalSettings.PasswordResetInProgress = False
 
-                AddLogging("PasswordResets", "API Call error for QueryPasswordResets = " + DownloadTask.StatusCode.ToString() + ", " + DownloadTask.ReasonPhrase.ToString())
-                ReportErrorBackToAPI("API Call error for QueryPasswordResets = " + DownloadTask.StatusCode.ToString() + ", " + DownloadTask.ReasonPhrase.ToString())
+                AddLogging("PasswordResets", "API Call error for QueryPasswordResets = " + DownloadResponse.StatusCode.ToString() + ", " + DownloadResponse.ReasonPhrase.ToString())
+                ReportErrorBackToAPI("API Call error for QueryPasswordResets = " + DownloadResponse.StatusCode.ToString() + ", " + DownloadResponse.ReasonPhrase.ToString())
 
             End If
 
@@ -358,7 +358,7 @@ Public Class PasswordResets
             LogHTTPException("QueryPasswordResets", ex, False)
 
         Finally
-            DownloadTask?.Dispose()
+            DownloadResponse?.Dispose()
             HttpClient?.Dispose()
         End Try
 
@@ -391,12 +391,12 @@ Public Class PasswordResets
 
         Using HttpClient As New HttpClient()
             HttpClient.DefaultRequestHeaders.Add("APIChecksum", GlobalSettings.APIChecksum)
-            Using DownloadTask As HttpResponseMessage = HttpClient.GetAsync(APIMethodCall).Result
+            Using DownloadResponse As HttpResponseMessage = HttpClient.GetAsync(APIMethodCall).Result
 
-                If DownloadTask.StatusCode = Net.HttpStatusCode.OK Then
+                If DownloadResponse.StatusCode = Net.HttpStatusCode.OK Then
                     ' Uses the same hex and AES envelope as the task download. The server JSON then
                     ' decides the real columns.
-                    DependenciesDataTable = JsonConvert.DeserializeObject(Of DataTable)(Crypto.AES_Decrypt(Crypto.ToHexBytes(DownloadTask.Content.ReadAsStringAsync().Result)))
+                    DependenciesDataTable = JsonConvert.DeserializeObject(Of DataTable)(Crypto.AES_Decrypt(Crypto.ToHexBytes(DownloadResponse.Content.ReadAsStringAsync().Result)))
                 End If
 
             End Using
