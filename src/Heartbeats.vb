@@ -368,7 +368,7 @@ Public Class Heartbeats
     End Function
 
     ' Ping the Host to be checked
-    Public Shared Function Ping(ip As String) As Boolean
+    Public Shared Function Ping(HostName As String) As Boolean
         ' Up to HBPingRequests attempts are made. After the first success the rest send
         ' nothing, so the result is True if any attempt succeeded. A count of zero or less
         ' returns False without sending.
@@ -384,7 +384,7 @@ Public Class Heartbeats
                         Dim myPingBuffer(PingPacketSize) As Byte
 
                         ' The False argument leaves fragmentation allowed.
-                        Dim myPingReply = myPing.Send(ip, HBPingTimeout, myPingBuffer, New PingOptions(600, False))
+                        Dim myPingReply = myPing.Send(HostName, HBPingTimeout, myPingBuffer, New PingOptions(600, False))
 
                         If Not IsNothing(myPingReply) Then
                             Select Case myPingReply.Status
