@@ -580,7 +580,7 @@ Public Class PasswordResets
         Try
 
             'Setup up the connection
-            If LDAP.ToString() = "False" Then
+            If Not LDAP Then
                 EncryptionType = DirectoryServices.AuthenticationTypes.Encryption
                 FQDN = FQDN + ":636"
             End If
